@@ -32,6 +32,7 @@ Partial Public Class Form1
     Public intTTFF, intTTFFcount As Integer
     Public intRuncount As Integer
     Public intWaitSendCmd As Integer
+    Public HEPOcmd(31) As String
 
     Friend WithEvents lblExpDate As System.Windows.Forms.Label
     Friend WithEvents PBar1 As ProgBar.ProgBarPlus
@@ -166,8 +167,30 @@ Partial Public Class Form1
         Return Virtual2GPS
     End Function
     Sub genHEPO()
+        Dim epo() As Byte = File.ReadAllBytes(strTempPath)
+        Dim NowUTC As Date = Date.UtcNow
+        Dim words(15) As String
+        Dim i, k, offset As Integer
+        segment = searchSeg(UTCtoGPS(NowUTC.Year, NowUTC.Month, NowUTC.Day, NowUTC.Hour), epo(0) + epo(1) * 256 + epo(2) * 65536)
+        For i = 0 To 31
+            offset = segment * 1920 + i * 60
+            words(0) = Hex(epo(offset + 3))
+            For k = 0 To 14
+                words(k + 1) = BitConverter.ToUInt32(epo, offset + k * 4).ToString("X8")
+            Next
+            HEPOcmd(i) = GetCMD("PMTK721,", words, 16)
+        Next
     End Sub
     Sub sendHEPO()
+        For Each strCmd As String In HEPOcmd
+            SerialPort1.Write(strCmd & vbCrLf)
+        Next
+    End Sub
+
+    Private Sub SendHEPOTimer_Tick(sender As Object, e As EventArgs) Handles SendHEPOTimer.Tick
+        SendHEPOTimer.Stop()
+        genHEPO()
+        sendHEPO()
     End Sub
 
     Private Sub btnTest_Click(sender As Object, e As EventArgs)
@@ -204,7 +227,7 @@ Partial Public Class Form1
             Chksum = Chksum Xor Asc(Mid(strTemp, K, 1))
         Next K
 
-        strChksum = Hex(Chksum)
+        strChksum = Hex(Chksum).PadLeft(2, "0"c)
         Return strChksum
 
     End Function
@@ -264,6 +287,7 @@ Partial Public Class Form1
                         Timer3.Enabled = False
                         binFile.Close()
                         MessageBox.Show("Update error! Please try again!")
+                        Exit Sub
                     End If
                 Else
                     Timer3.Enabled = False
@@ -472,6 +496,7 @@ Partial Public Class Form1
             EPOcnt = 0
             Timer1.Enabled = False
             Timer2.Enabled = False
+            strdata = ""
             changeBinaryMode(CbBBaudrate.Text)
             SerialPort1.Write(Binary_Mode + vbCrLf)
             Threading.Thread.Sleep(1500)
@@ -605,6 +630,7 @@ Partial Public Class Form1
                 lblinfo.Text = "Download EPO data complete!!"
 
                 btnDownload.Enabled = True
+                Timer1.Enabled = True
                 Timer2.Enabled = True
                 lblHEPOReady.ForeColor = Color.Red
                 lblHEPOReady.Text = "Host Aiding EPO ready!!"
@@ -639,6 +665,36 @@ Partial Public Class Form1
 
     Private Sub CheckTimer_Tick(sender As Object, e As EventArgs)
 
+    End Sub
+
+    Private Sub btnStart_Click(sender As Object, e As EventArgs) Handles btnStart.Click
+        intTTFF = cbTTFFMode.SelectedIndex + 1
+        intTTFFcount = nudTTFFCount.Value
+        intRuncount = 0
+        intWaitSendCmd = 0
+        ContinueTimer.Enabled = True
+    End Sub
+
+    Private Sub btnStop_Click(sender As Object, e As EventArgs) Handles btnStop.Click
+        WaitNoFixTimer.Enabled = False
+        intTTFFcount = 0
+        ContinueTimer_Tick(sender, e)
+    End Sub
+
+    Private Sub btnClearTable_Click(sender As Object, e As EventArgs) Handles btnClearTable.Click
+        DataGridView1.Rows.Clear()
+    End Sub
+
+    Private Sub WaitNoFixTimer_Tick(sender As Object, e As EventArgs) Handles WaitNoFixTimer.Tick
+        ' DisSec stays 0 until the module reports no fix, then counts until the fix is back.
+        If Not blFix Then
+            DisSec += WaitNoFixTimer.Interval / 1000
+        ElseIf DisSec > 0 Then
+            WaitNoFixTimer.Enabled = False
+            DataGridView1(2, DataGridView1.RowCount - 1).Value = DisSec
+            intRuncount += 1
+            ContinueTimer.Enabled = True
+        End If
     End Sub
 
 

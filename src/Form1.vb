@@ -11,6 +11,16 @@ Imports ProgBar
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
+    Public Structure TIME_ZONE_INFORMATION
+        Public bias As Integer
+    End Structure
+
+    Public FixType, Act_Sat_Num, AllDisp_Sat_Num, Disp_Sat_Num, GDisp_Sat_Num, Date_Acc, intModulekind, intBaudrate As Integer
+    Public blFix, flagGSA, flagGGA, blStop, flaghide As Boolean
+    Public strActSat, strActGLOSat As String
+    Public prechr As Byte
+    Public _radar As Blaney.Radar
+    Public tzi As TIME_ZONE_INFORMATION
 
 #Region "Function"
 
@@ -441,6 +451,77 @@ Line_Ok:
 
         End If
 
+    End Sub
+
+    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        CbBComPort.Items.AddRange(SerialPort.GetPortNames())
+        If CbBComPort.Items.Count > 0 Then CbBComPort.SelectedIndex = 0
+        CbBBaudrate.Items.AddRange({"4800", "9600", "14400", "19200", "38400", "57600", "115200"})
+        CbBBaudrate.Text = "9600"
+        tzi.bias = -TimeZoneInfo.Local.GetUtcOffset(Now).TotalMinutes
+        tDate = #1/1/1970#
+        intUTCcor = 18
+        ReDim EPOpacket(190)
+        EPOpacket(0) = &H4 : EPOpacket(1) = &H24 : EPOpacket(2) = 191 : EPOpacket(4) = &HD2 : EPOpacket(5) = &H2
+        _radar = New Blaney.Radar(pbRadar)
+        InitSNR()
+    End Sub
+
+    Sub InitSNR()
+        Chart2.Series(0).Points.Clear()
+        Chart2.Series(0).XValueType = DataVisualization.Charting.ChartValueType.String
+        Chart2.Series(0).Points.Add(0)
+        Chart2.Series(0).Points(0).AxisLabel = "CNR"
+    End Sub
+
+    Function GetModuleCommand() As Integer
+        CmdHotStart = GetCMD("PMTK101", {}, 0)
+        CmdWarmStart = GetCMD("PMTK102", {}, 0)
+        CmdColdStart = GetCMD("PMTK103", {}, 0)
+        CmdFactoryReset = GetCMD("PMTK104", {}, 0)
+        CmdQueryFWversion = GetCMD("PMTK605", {}, 0)
+        ChkEPO = GetCMD("PMTK607", {}, 0)
+        intBaudrate = CInt(CbBBaudrate.Text)
+        Return 1
+    End Function
+
+    Sub SetEPOFunction(ByVal Cmd() As String)
+        Dim blEPO As Boolean = (Cmd(0) = "AXN")
+        rdb7day.Enabled = blEPO
+        rdb14day.Enabled = blEPO
+        rdb30day.Enabled = blEPO
+        btnDownload.Enabled = blEPO
+    End Sub
+
+    Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
+        If SerialPort1.IsOpen AndAlso SerialPort1.BytesToRead > 0 Then strdata &= SerialPort1.ReadExisting()
+    End Sub
+
+    Private Sub Timer2_Tick(sender As Object, e As EventArgs) Handles Timer2.Tick
+        ' Parses each complete sentence once; the PMTK7xx replies stay for GetACKTimer.
+        Static blGSV As Boolean
+        Dim iEnd As Integer = strdata.LastIndexOf(vbLf)
+        Dim strKeep As String = ""
+        If iEnd < 0 Then Exit Sub
+        For Each strLine As String In strdata.Substring(0, iEnd).Split(vbLf)
+            strLine = strLine.Trim()
+            If strLine.Length < 7 OrElse strLine(0) <> "$" Then Continue For
+            Dim strType As String = strLine.Substring(3, 3)
+            If strType = "GSV" And Not blGSV Then
+                Chart2.Series(0).Points.Clear()
+                _radar.ClearItem()
+                Disp_Sat_Num = 0 : GDisp_Sat_Num = 0 : AllDisp_Sat_Num = 0
+            End If
+            blGSV = (strType = "GSV")
+            Select Case strType
+                Case "GGA" : Act_Sat_Num = Val(Split(strLine & ",,,,,,,", ",")(7))
+                Case "GSA" : flagGSA = True : PhraseGNGSA(strLine)
+                Case "GSV" : PhraseGPGSV(strLine)
+                Case "RMC" : PhraseRMC(strLine)
+                Case "TK7" : strKeep &= strLine & vbLf
+            End Select
+        Next
+        strdata = strKeep & strdata.Substring(iEnd + 1)
     End Sub
 
 End Class
