@@ -119,6 +119,7 @@ Public Class EpoTests
             Dim epo(1919) As Byte
             For i As Integer = 0 To 1919 : epo(i) = i Mod 251 : Next
             File.WriteAllBytes(f.strTempPath, epo)
+            Feed(f, "$PMTK707,28,2000,0,2000,0,0,0,0,0*00")
             f.UpdateEPO()
             Assert.Equal("$PMTK253,1,9600*08", peer.ReadLine().Trim())
             Dim seqs As New List(Of Integer), data As New List(Of Byte)
@@ -139,6 +140,12 @@ Public Class EpoTests
             Assert.Equal("04240E00FD00", BitConverter.ToString(ReadBytes(peer, 6)).Replace("-", ""))
             Assert.True(f.Timer1.Enabled And f.Timer2.Enabled)
             Assert.Equal({"Update EPO data complete", "True"}, {f.lblinfo.Text, f.btnDownload.Enabled.ToString()})
+            peer.Write("$PMTK707,28,2448,259200,2449,259200,2449,0,2449,0*00" & vbCrLf & "$PMTK705,AXN_3.8_3333_150718,0001,MT3333,1.0*00" & vbCrLf)
+            Thread.Sleep(300)
+            Run(f, "Timer1_Tick")
+            Run(f, "Timer2_Tick")
+            Run(f, "GetACKTimer_Tick")
+            Assert.Equal("Expire Date : 2026-12-16 05:59:42", f.lblExpDate.Text)
         End Using
         peer.Close()
     End Sub
@@ -176,6 +183,11 @@ Public Class HostAidingTests
                 epo(i) = If(i Mod 60 < 4, {hour And 255, (hour >> 8) And 255, hour >> 16, rec Mod 32 + 1}(i Mod 60), &HA5)
             Next
             File.WriteAllBytes(f.strTempPath, epo)
+            f.Timer1.Enabled = False
+            f.Timer2.Enabled = False
+            Run(f, "bkWork_RunWorkerCompleted", New ComponentModel.RunWorkerCompletedEventArgs(Nothing, Nothing, False))
+            Assert.Equal("Host Aiding EPO ready!!", f.lblHEPOReady.Text)
+            Assert.True(f.Timer1.Enabled And f.Timer2.Enabled)
             f.btnTest.PerformClick()
             Assert.True(f.SendHEPOTimer.Enabled)
             Run(f, "SendHEPOTimer_Tick")
