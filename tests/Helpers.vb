@@ -65,6 +65,15 @@ Module Helpers
         Return f
     End Function
 
+    ' The module's replies to PMTK607 and PMTK605 (last segment: week 2449, 259200 s), read as the timers read them.
+    Sub ModuleAnswers(f As Form1, peer As SerialPort)
+        peer.Write("$PMTK707,28,2448,259200,2449,259200,2449,0,2449,0*00" & vbCrLf & "$PMTK705,AXN_3.8_3333_150718,0001,MT3333,1.0*00" & vbCrLf)
+        Thread.Sleep(300)
+        Run(f, "Timer1_Tick")
+        Run(f, "Timer2_Tick")
+        Run(f, "GetACKTimer_Tick")
+    End Sub
+
     Function ReadBytes(port As SerialPort, n As Integer) As Byte()
         Dim b(n - 1) As Byte, got As Integer
         Do While got < n
