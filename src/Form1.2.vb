@@ -77,13 +77,13 @@ Partial Public Class Form1
                     iEndCnt = strdata.IndexOf("*", iStartCnt)
                     strtmp = strdata.Substring(iStartCnt, iEndCnt - iStartCnt)
                     strPMTK707 = Split(strtmp, ",")
+                    intGPSWeek = strPMTK707(4)
+                    intGPSTow = strPMTK707(5)
+                    intGPSTow = intGPSTow + 21600
+                    GPStoUTC(intGPSWeek, intGPSTow)
+                    lblExpDate.Visible = True
+                    PBar1.CylonRun = False
                 End If
-                intGPSWeek = strPMTK707(4)
-                intGPSTow = strPMTK707(5)
-                intGPSTow = intGPSTow + 21600
-                GPStoUTC(intGPSWeek, intGPSTow)
-                lblExpDate.Visible = True
-                PBar1.CylonRun = False
             End If
 
             If InStr(strdata, "PMTK705") Then
@@ -99,13 +99,13 @@ Partial Public Class Form1
                     Me.Text = "GPS AGPS Tool v1.10 - " & "FW: " & strACK
 
                     GetACKTimer.Enabled = False
-                End If
 
-                'detect EPO function
-                intsize = InStr(strPMTK705(1), "AXN") - 1
-                iDataLength = strPMTK705(1).Length
-                Cmd = Split(strPMTK705(1).Substring(intsize, iDataLength - intsize), "_")
-                SetEPOFunction(Cmd)
+                    'detect EPO function
+                    intsize = Math.Max(InStr(strPMTK705(1), "AXN") - 1, 0)
+                    iDataLength = strPMTK705(1).Length
+                    Cmd = Split(strPMTK705(1).Substring(intsize, iDataLength - intsize), "_")
+                    SetEPOFunction(Cmd)
+                End If
             End If
         End If
     End Sub
@@ -367,6 +367,7 @@ Partial Public Class Form1
                 EPOcnt = EPOcnt + 1
             End If
             flagFinal = True
+            If lenfile Mod 180 = 0 Then sendEPO() 'no remainder to wait an ACK for: the final packet goes now
         End If
         Return
     End Sub
@@ -463,6 +464,9 @@ Partial Public Class Form1
             Else
                 MsgBox("Network is not available!")
                 PBar1.CylonRun = False
+                btnDownload.Enabled = True
+                Timer1.Enabled = True
+                Timer2.Enabled = True
                 Exit Sub
             End If
 
@@ -621,6 +625,11 @@ Partial Public Class Form1
             PBar1.CylonRun = False
             PBar1.BarType = ProgBar.ProgBarPlus.eBarType.Standard
             ErrMode = 0
+            lblinfo.Text = ""
+            btnDownload.Enabled = True
+            Timer1.Enabled = True
+            Timer2.Enabled = True
+            MessageBox.Show("Download EPO data failed!")
         Else
             PBar1.CylonRun = False
 

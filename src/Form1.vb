@@ -81,6 +81,9 @@ Partial Public Class Form1
 
             End If
 
+        Else
+            strActSat = ""
+            strActGLOSat = ""
         End If
 
         ' Fields 15 to 17 hold PDOP, HDOP and VDOP. Val stops at the first non-numeric
@@ -116,7 +119,7 @@ Partial Public Class Form1
 
                     If Val(gsvDatas(DivideNumber * 4)) < 65 Then    'GPS Satellite '
 
-                        If InStr(strActSat, gsvDatas(DivideNumber * 4)) > 0 Then
+                        If InStr("," & strActSat, "," & gsvDatas(DivideNumber * 4) & ",") > 0 Then
 
                             ' The radar item takes the ID, then azimuth (field 4n+2), then
                             ' elevation (field 4n+1).
@@ -136,7 +139,7 @@ Partial Public Class Form1
 
                         If Val(gsvDatas(DivideNumber * 4)) >= 65 And Val(gsvDatas(DivideNumber * 4)) <= 96 Then
 
-                            If InStr(strActGLOSat, gsvDatas(DivideNumber * 4)) > 0 Then
+                            If InStr("," & strActGLOSat, "," & gsvDatas(DivideNumber * 4) & ",") > 0 Then
 
                                 Dim item As Blaney.RadarItem = New Blaney.CircleRadarItem(CInt(gsvDatas(DivideNumber * 4)), 24, CInt(Val(gsvDatas(DivideNumber * 4 + 2))), CInt(Val(gsvDatas(DivideNumber * 4 + 1))), Brushes.White, Brushes.Green, Format(Val(gsvDatas(DivideNumber * 4 + 3)), "##").ToString())
                                 _radar.AddItem(item)
@@ -213,13 +216,15 @@ Partial Public Class Form1
 
             ' The hour is shifted from UTC to local time by subtracting tzi.bias, which is in
             ' minutes. With a bias of -480 and a UTC hour of 20, the local hour is 28, so 28
-            ' Mod 24 shows 04.
-            Me.lbTime.Text = Format((Val(Microsoft.VisualBasic.Left(rmcDatas(1), 2)) - (tzi.bias / 60)) Mod 24, "#00") & ":" & Mid(rmcDatas(1), 3, 2) & ":" & Mid(rmcDatas(1), 5, 2)
+            ' Mod 24 shows 04; with a bias of 300 and a UTC hour of 2 it is -3, so 24 is added first.
+            Me.lbTime.Text = Format((Val(Microsoft.VisualBasic.Left(rmcDatas(1), 2)) - (tzi.bias / 60) + 24) Mod 24, "#00") & ":" & Mid(rmcDatas(1), 3, 2) & ":" & Mid(rmcDatas(1), 5, 2)
 
             ' When the shifted hour reaches 24 or more, Date_Acc adds one to the day shown on
-            ' the date line below.
+            ' the date line below; when it falls below 0, it takes one away.
             If (((Val(Microsoft.VisualBasic.Left(rmcDatas(1), 2))) - (tzi.bias / 60)) \ 24 > 0) Then
                 Date_Acc = 1
+            ElseIf ((Val(Microsoft.VisualBasic.Left(rmcDatas(1), 2))) - (tzi.bias / 60)) < 0 Then
+                Date_Acc = -1
             Else
                 Date_Acc = 0
             End If
@@ -241,7 +246,7 @@ Partial Public Class Form1
             End If
         End If
 
-        lbSpd.Text = (rmcDatas(7)).ToString() + " (km/hr)"
+        lbSpd.Text = Format(Val(rmcDatas(7)) * 1.852, "#0.00") + " (km/hr)"
 
         If (Val(rmcDatas(8)) = 0) Then
             lbTrack.Text = "0.0°"
@@ -249,8 +254,10 @@ Partial Public Class Form1
             lbTrack.Text = (rmcDatas(8)).ToString + "°"
         End If
 
-        ' The date arrives as ddmmyy, and the year is taken as 2000 plus yy.
-        Me.lbDate.Text = Str(2000 + Val(Microsoft.VisualBasic.Right(rmcDatas(9), 2))) & "/" & Format(Val(Mid(rmcDatas(9), 3, 2)), "#00") & "/" & Format((Val(Microsoft.VisualBasic.Left(rmcDatas(9), 2)) + Date_Acc), "#00")
+        ' The date arrives as ddmmyy, and the year is taken as 2000 plus yy; DateSerial carries
+        ' Date_Acc over the end of a month or year.
+        Dim dtLocal As Date = DateSerial(2000 + Val(Microsoft.VisualBasic.Right(rmcDatas(9), 2)), Val(Mid(rmcDatas(9), 3, 2)), Val(Microsoft.VisualBasic.Left(rmcDatas(9), 2)) + Date_Acc)
+        Me.lbDate.Text = Str(dtLocal.Year) & "/" & Format(dtLocal.Month, "#00") & "/" & Format(dtLocal.Day, "#00")
 
 
     End Sub

@@ -30,7 +30,7 @@ Public Class LiveViewTests
     Const GGA As String = "$GPGGA,201155.000,2503.1234,N,12132.5800,E,1,10,0.9,50.0,M,15.0,M,,*00"
     Const GSA As String = "$GNGSA,A,3,10,12,15,24,25,29,,,,,,,1.6,0.9,1.3*00"
     Const GLGSA As String = "$GNGSA,A,3,65,66,72,81,,,,,,,,,1.6,0.9,1.3*00"
-    Const GPGSV As String = "$GPGSV,1,1,3,10,62,45,44,12,35,120,40,3,8,160,18*00"
+    Const GPGSV As String = "$GPGSV,1,1,3,10,62,45,44,12,35,120,40,5,8,160,18*00"
     Const GLGSV As String = "$GLGSV,1,1,2,65,40,30,36,88,6,190,14*00"
     Const RMC As String = "$GPRMC,201155.000,A,2503.1234,N,12132.5800,E,0.5,54.7,161226,,,A*00"
 
@@ -40,11 +40,11 @@ Public Class LiveViewTests
             For refresh As Integer = 1 To 2
                 Feed(f, GGA, GSA, GLGSA, GPGSV, GLGSV, RMC)
             Next
-            Assert.Equal({"3D", "1.6", "0.9", "1.3", " 2026/12/16", "20:11:55", "N 25.052057°", "E 121.543000°", "0.5 (km/hr)", "54.7°"},
+            Assert.Equal({"3D", "1.6", "0.9", "1.3", " 2026/12/16", "20:11:55", "N 25.052057°", "E 121.543000°", "0.93 (km/hr)", "54.7°"},
                          {f.lbFixtype.Text, f.lbPD.Text, f.lbHD.Text, f.lbVD.Text, f.lbDate.Text, f.lbTime.Text, f.lbLat.Text, f.lbLon.Text, f.lbSpd.Text, f.lbTrack.Text})
             Assert.Equal(Color.Green, f.lbFixtype.ForeColor)
             Dim points = f.Chart2.Series(0).Points
-            Assert.Equal({"10", "12", "3", "65", "88"}, points.Select(Function(p) p.AxisLabel))
+            Assert.Equal({"10", "12", "5", "65", "88"}, points.Select(Function(p) p.AxisLabel))
             Assert.Equal({Color.Blue, Color.Blue, Color.LightBlue, Color.Green, Color.LightGreen}, points.Select(Function(p) p.Color))
             Assert.Equal({44.0, 40, 18, 36, 14}, points.Select(Function(p) p.YValue))
             Assert.Equal({10, 12, 65}, f._radar.Items.Select(Function(i) i.ID))
@@ -72,6 +72,9 @@ Public Class LiveViewTests
             f.tzi.bias = -480
             Feed(f, RMC)
             Assert.Equal({"04:11:55", " 2026/12/17"}, {f.lbTime.Text, f.lbDate.Text})
+            f.tzi.bias = 300
+            Feed(f, RMC.Replace("201155", "021155").Replace("161226", "010126"))
+            Assert.Equal({"21:11:55", " 2025/12/31"}, {f.lbTime.Text, f.lbDate.Text})
         End Using
     End Sub
 End Class
@@ -91,11 +94,21 @@ Public Class ConnectionTests
             Feed(f, "$GPGSV,1,1,1,10,62,45,44*00")
             Run(f, "GetACKTimer_Tick")
             Assert.Equal({"$PMTK607*33", "$PMTK605*31"}, {peer.ReadLine().Trim(), peer.ReadLine().Trim()})
+            f.strdata = "$PMTK707,28,24"
+            Run(f, "GetACKTimer_Tick")
+            Assert.Equal("Expire Date", f.lblExpDate.Text)
+            f.strdata = "$PMTK705,AXN_3.8"
+            Run(f, "GetACKTimer_Tick")
+            Assert.True(f.GetACKTimer.Enabled)
+            f.strdata = ""
             ModuleAnswers(f, peer)
             Assert.Equal("GPS AGPS Tool v1.10 - FW: AXN_3.8_3333_150718 0001", f.Text)
             Assert.Equal("Expire Date : 2026-12-16 05:59:42", f.lblExpDate.Text)
             Assert.True(f.rdb7day.Enabled And f.rdb14day.Enabled And f.rdb30day.Enabled And f.btnDownload.Enabled)
             Assert.False(f.GetACKTimer.Enabled)
+            f.strdata = "$PMTK705,GPS_2.0,0001*00" & vbLf
+            Run(f, "GetACKTimer_Tick")
+            Assert.False(f.rdb7day.Enabled Or f.btnDownload.Enabled)
             f.btnCancel.PerformClick()
             Assert.False(f.SerialPort1.IsOpen)
             Assert.Equal({"CNR"}, f.Chart2.Series(0).Points.Select(Function(p) p.AxisLabel))
@@ -109,11 +122,11 @@ Public Class ConnectionTests
 End Class
 
 Public Class EpoTests
-    <Fact> Sub UploadSendsEveryPacketThenTheFinalOneAndReturnsToNmea()
+    <Theory, InlineData(1920), InlineData(5760)> Sub UploadSendsEveryPacketThenTheFinalOneAndReturnsToNmea(size As Integer)
         Dim peer As SerialPort = Nothing
         Using f As Form1 = Connected(peer)
-            Dim epo(1919) As Byte
-            For i As Integer = 0 To 1919 : epo(i) = i Mod 251 : Next
+            Dim epo(size - 1) As Byte
+            For i As Integer = 0 To size - 1 : epo(i) = i Mod 251 : Next
             File.WriteAllBytes(f.strTempPath, epo)
             Feed(f, "$PMTK707,28,2000,0,2000,0,0,0,0,0*00")
             f.UpdateEPO()
@@ -131,8 +144,8 @@ Public Class EpoTests
                 Do Until f.SerialPort1.BytesToRead > 0 : Thread.Sleep(5) : Loop
                 Run(f, "Timer3_Tick")
             Loop Until seqs.Last() = &HFFFF
-            Assert.Equal(Enumerable.Range(0, 11).Append(&HFFFF), seqs)
-            Assert.Equal(epo, data.Take(1920))
+            Assert.Equal(Enumerable.Range(0, (size + 179) \ 180).Append(&HFFFF), seqs)
+            Assert.Equal(epo, data.Take(size))
             Assert.Equal("04240E00FD00", BitConverter.ToString(ReadBytes(peer, 6)).Replace("-", ""))
             Assert.True(f.Timer1.Enabled And f.Timer2.Enabled)
             Assert.Equal({"Update EPO data complete", "True"}, {f.lblinfo.Text, f.btnDownload.Enabled.ToString()})
@@ -147,6 +160,16 @@ Public Class EpoTests
             File.WriteAllBytes(f.strTempPath, New Byte(999) {})
             Assert.Contains("Invalid EPO data", Messages(AddressOf f.UpdateEPO))
             Assert.False(f.Timer3.Enabled)
+        End Using
+    End Sub
+
+    <Fact> Sub FailedDownloadSaysSoAndLetsTheUserRetry()
+        Using f As Form1 = Shown()
+            f.strFTPPath = "localhost:9/MTK7d.EPO"
+            f.btnDownload.Enabled = False : f.Timer1.Enabled = False : f.Timer2.Enabled = False
+            Run(f, "bkWork_DoWork", New ComponentModel.DoWorkEventArgs(Nothing))
+            Assert.Contains("Download EPO data failed!", Messages(Sub() Run(f, "bkWork_RunWorkerCompleted", New ComponentModel.RunWorkerCompletedEventArgs(Nothing, Nothing, False))))
+            Assert.True(f.btnDownload.Enabled And f.Timer1.Enabled And f.Timer2.Enabled)
         End Using
     End Sub
 
