@@ -64,13 +64,12 @@ Partial Public Class Form1
         Dim Cmd() As String
         Dim strtmp As String
         Dim iDataLength As Integer
-        Dim GPSWeek, GPSTOW, iStartCnt, iEndCnt, intsize As Integer
+        Dim iStartCnt, iEndCnt, intsize As Integer
 
         If SerialPort1.IsOpen Then
             SerialPort1.Write(ChkEPO & vbCrLf)
             SerialPort1.WriteLine(CmdQueryFWversion & vbCrLf)
             If InStr(strdata, "PMTK707") Then
-                ReDim strPMTK707(10)
                 ExpireFlag = False
                 iStartCnt = InStr(strdata, "PMTK707")
                 If strdata.IndexOf("*", iStartCnt) > 0 Then
@@ -88,8 +87,6 @@ Partial Public Class Form1
 
             If InStr(strdata, "PMTK705") Then
                 'get FW version
-                ReDim strPMTK705(4)
-                ReDim Cmd(3)
                 iStartCnt = InStr(strdata, "PMTK705")
                 If strdata.IndexOf("*", iStartCnt) > 0 Then
                     iEndCnt = strdata.IndexOf("*", iStartCnt)
@@ -113,14 +110,12 @@ Partial Public Class Form1
     Function UTCtoGPS(ByVal Year As Integer, ByVal Mon As Integer, ByVal Day As Integer, ByVal Hour As Integer) As Integer
         Dim DaysPerMonth() As Integer = New Integer() {0, 31, 59, 90, 120, 151, 181, 212, 243, 273, 304, 334}
         Dim DaySinceUTCBase As Integer
-        Dim CurMonthDay As Integer
         Dim UTC2GPSweek As Integer
         Dim LeapYearNum, YearCount As Integer
         LeapYearNum = Year - 1980
 
         'Count total Leap year from 1980 to CurrentYear'
         YearCount = 0
-        CurMonthDay = 0
 
         For CurYear = 0 To LeapYearNum Step 1
             If CurYear Mod 100 = 20 Then
@@ -153,10 +148,8 @@ Partial Public Class Form1
     End Function
 
     Function searchSeg(ByVal currentHour As Integer, ByVal epoHour As Integer) As Integer
-        Dim CurrentHour2 As Integer = currentHour
-        Dim UpdateHour As Integer = epoHour
         Dim Virtual2GPS As Integer
-        Dim VirtualSegment As Integer = Fix((CurrentHour2 - UpdateHour) / 6)
+        Dim VirtualSegment As Integer = Fix((currentHour - epoHour) / 6)
 
         If VirtualSegment < 0 Or VirtualSegment >= HEPO_Segment_Num Then
             MessageBox.Show("The segment is error!!")
@@ -197,11 +190,9 @@ Partial Public Class Form1
         SendHEPOTimer.Start()
     End Sub
     Public Function GetCMD(ByVal Preamble As String, ByVal cmd() As String, ByVal iCount As Integer) As String
-        Dim strComma As String
         Dim strTmp As String
         Dim chksum As String
         Dim i As Integer
-        Dim j As Integer
         strTmp = Preamble
         For i = 0 To cmd.Length - 1
             strTmp = strTmp & cmd(i)
@@ -216,19 +207,14 @@ Partial Public Class Form1
 
     Public Function Getchksum(ByVal command As String) As String
         On Error Resume Next
-        Dim strChksum As String
-        Dim strTemp As String
         Dim Chksum As Long
         Dim K As Long
-        strTemp = command
-        strTemp = Mid(strTemp, 1)
-        Chksum = Asc(Mid(strTemp, 1, 1))
+        Chksum = Asc(Mid(command, 1, 1))
         For K = 2 To Len(command)
-            Chksum = Chksum Xor Asc(Mid(strTemp, K, 1))
+            Chksum = Chksum Xor Asc(Mid(command, K, 1))
         Next K
 
-        strChksum = Hex(Chksum).PadLeft(2, "0"c)
-        Return strChksum
+        Return Hex(Chksum).PadLeft(2, "0"c)
 
     End Function
 
@@ -240,7 +226,6 @@ Partial Public Class Form1
         Dim Hour As Integer = 0
         Dim Minu As Integer = 0
         Dim Sec As Integer = 0
-        Dim msg() As String
 
         intGPSsecond = intGPSWeek * intSecsInWeek + intGPSTow - intUTCcor + intDiff_GPS_C_time
 
@@ -260,12 +245,9 @@ Partial Public Class Form1
             & " " & Format(Hour, "#00") & ":" & Format(Minu, "#00") & ":" & Format(Sec, "#00")
     End Sub
 
-    Public Sub ParseACK(ByVal strIn() As Byte)
-        Dim i, d, cnt, cnt2, flagACK, start As Integer
+    Public Sub ParseACK(ByVal data() As Byte)
+        Dim i, cnt, cnt2, flagACK As Integer
         Dim strACK, strAckData As String
-        Dim idata(11) As Byte
-        Dim data() As Byte = strIn
-        Dim strTmp(11) As String
 
 
         strACK = ""
@@ -377,7 +359,6 @@ Partial Public Class Form1
         Dim i As Integer
         Dim j As Integer
         Dim k As Integer
-        Dim EPOlen As Integer
         Try
             i = 8
             For j = i To 187
@@ -391,7 +372,6 @@ Partial Public Class Form1
             EPOpacket(189) = &HD
             EPOpacket(190) = &HA
             j = 8
-            ReDim idata(cntMax)
             idata = binFile.ReadBytes(cntMax)
             For i = 0 To cntMax - 1
                 EPOpacket(j) = idata(i)
@@ -443,10 +423,6 @@ Partial Public Class Form1
     End Sub
 
     Public Sub DownloadEPO()
-        Dim strMsg, strPath As String
-        Dim TmpPath As String = ""
-        strMsg = ""
-
         PBar1.BarType = ProgBar.ProgBarPlus.eBarType.CylonBar
         PBar1.CylonRun = True
         Try

@@ -123,7 +123,7 @@ Partial Public Class Form1
 
                             ' The radar item takes the ID, then azimuth (field 4n+2), then
                             ' elevation (field 4n+1).
-                            Dim item As Blaney.RadarItem = New Blaney.CircleRadarItem(CInt(gsvDatas(DivideNumber * 4)), 24, CInt(Val(gsvDatas(DivideNumber * 4 + 2))), CInt(Val(gsvDatas(DivideNumber * 4 + 1))), Brushes.White, Brushes.Blue, Format(Val(gsvDatas(DivideNumber * 4 + 3)), "##").ToString())
+                            Dim item As Blaney.RadarItem = New Blaney.CircleRadarItem(CInt(gsvDatas(DivideNumber * 4)), 24, CInt(Val(gsvDatas(DivideNumber * 4 + 2))), CInt(Val(gsvDatas(DivideNumber * 4 + 1))), Brushes.White, Brushes.Blue, Format(Val(gsvDatas(DivideNumber * 4 + 3)), "##"))
                             _radar.AddItem(item)
                             Chart2.Series(0).Points(AllDisp_Sat_Num).Color = Color.Blue
 
@@ -141,7 +141,7 @@ Partial Public Class Form1
 
                             If InStr("," & strActGLOSat, "," & gsvDatas(DivideNumber * 4) & ",") > 0 Then
 
-                                Dim item As Blaney.RadarItem = New Blaney.CircleRadarItem(CInt(gsvDatas(DivideNumber * 4)), 24, CInt(Val(gsvDatas(DivideNumber * 4 + 2))), CInt(Val(gsvDatas(DivideNumber * 4 + 1))), Brushes.White, Brushes.Green, Format(Val(gsvDatas(DivideNumber * 4 + 3)), "##").ToString())
+                                Dim item As Blaney.RadarItem = New Blaney.CircleRadarItem(CInt(gsvDatas(DivideNumber * 4)), 24, CInt(Val(gsvDatas(DivideNumber * 4 + 2))), CInt(Val(gsvDatas(DivideNumber * 4 + 1))), Brushes.White, Brushes.Green, Format(Val(gsvDatas(DivideNumber * 4 + 3)), "##"))
                                 _radar.AddItem(item)
                                 Chart2.Series(0).Points(AllDisp_Sat_Num).Color = Color.Green
 
