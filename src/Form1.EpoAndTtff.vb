@@ -110,41 +110,38 @@ Partial Public Class Form1
     Function UTCtoGPS(ByVal Year As Integer, ByVal Mon As Integer, ByVal Day As Integer, ByVal Hour As Integer) As Integer
         Dim DaysPerMonth() As Integer = New Integer() {0, 31, 59, 90, 120, 151, 181, 212, 243, 273, 304, 334}
         Dim DaySinceUTCBase As Integer
-        Dim UTC2GPSweek As Integer
-        Dim LeapYearNum, YearCount As Integer
-        LeapYearNum = Year - 1980
+        Dim YearsSince1980, LeapYearCount As Integer
+        YearsSince1980 = Year - 1980
 
         'Count total Leap year from 1980 to CurrentYear'
-        YearCount = 0
+        LeapYearCount = 0
 
-        For CurYear = 0 To LeapYearNum Step 1
+        For CurYear = 0 To YearsSince1980 Step 1
             If CurYear Mod 100 = 20 Then
                 If CurYear Mod 400 = 20 Then
-                    YearCount = YearCount + 1
+                    LeapYearCount = LeapYearCount + 1
                 End If
             ElseIf (CurYear Mod 4 = 0) Then
-                YearCount = YearCount + 1
+                LeapYearCount = LeapYearCount + 1
             End If
         Next
 
-        If LeapYearNum Mod 100 = 20 Then
-            If LeapYearNum Mod 400 = 20 Then
+        If YearsSince1980 Mod 100 = 20 Then
+            If YearsSince1980 Mod 400 = 20 Then
                 If Mon <= 2 Then
-                    YearCount = YearCount - 1
+                    LeapYearCount = LeapYearCount - 1
                 End If
             End If
-        ElseIf (LeapYearNum Mod 4 = 0) Then
+        ElseIf (YearsSince1980 Mod 4 = 0) Then
             If Mon <= 2 Then
-                YearCount = YearCount - 1
+                LeapYearCount = LeapYearCount - 1
             End If
         End If
 
-        DaySinceUTCBase = (LeapYearNum * 365) + DaysPerMonth(Mon - 1) + Day + YearCount - 6
+        DaySinceUTCBase = (YearsSince1980 * 365) + DaysPerMonth(Mon - 1) + Day + LeapYearCount - 6
 
-        'GPS Week Number: January 6, 1980 0:00:00
-        UTC2GPSweek = (DaySinceUTCBase * 24) + Hour
-
-        Return UTC2GPSweek
+        'GPS hours since January 6, 1980 0:00:00
+        Return (DaySinceUTCBase * 24) + Hour
     End Function
 
     Function searchSeg(ByVal currentHour As Integer, ByVal epoHour As Integer) As Integer
