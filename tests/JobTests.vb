@@ -192,7 +192,7 @@ Public Class HostAidingTests
         Using f As Form1 = Connected(peer)
             f.rdb30day.Checked = True
             Dim now As Date = Date.UtcNow, first As Integer = (f.UTCtoGPS(now.Year, now.Month, now.Day, now.Hour) \ 6) * 6 - 24
-            Dim epo(120 * 1920 - 1) As Byte
+            Dim epo(Form1.HEPO_Segment_Num * 1920 - 1) As Byte
             For i As Integer = 0 To epo.Length - 1
                 Dim rec As Integer = i \ 60, hour As Integer = first + (rec \ 32) * 6
                 epo(i) = If(i Mod 60 < 4, {hour And 255, (hour >> 8) And 255, hour >> 16, rec Mod 32 + 1}(i Mod 60), &HA5)
